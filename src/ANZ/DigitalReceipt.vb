@@ -1,6 +1,6 @@
 Imports System.Data.SqlClient
 Imports System.Web
-Imports ZenreRoGlobals
+Imports EasyLinkGlobals
 
 
 Namespace ANZ
@@ -265,7 +265,7 @@ Public Class DigitalReceipt
 
     End Function
 
-    Private Function GetValidationFailReason(Optional ByVal checkQueryFieldsOnly As Boolean = False) As ZenreRoGlobals.Enums.DigitalReceiptCompletionState
+    Private Function GetValidationFailReason(Optional ByVal checkQueryFieldsOnly As Boolean = False) As EasyLinkGlobals.Enums.DigitalReceiptCompletionState
 
         If Not mDO.DOFields("vpc_Command").ToString.Equals(mResponseFieldList("vpc_Command")) And Not checkQueryFieldsOnly Then
 

@@ -7,6 +7,49 @@ Imports System.Data.SqlClient
 
 Namespace NorvoTix.RACVDDC
     ''' <summary>
+    ''' The dispatch service's contract, as the service reference generated it.
+    ''' </summary>
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.ServiceModel", "3.0.0.0"),  _
+     System.ServiceModel.ServiceContractAttribute(ConfigurationName:="RACVDDC.IRACVDDCService")>  _
+    Public Interface IRACVDDCService
+
+        <System.ServiceModel.OperationContractAttribute(Action:="http://tempuri.org/IRACVDDCService/Dispatch", ReplyAction:="http://tempuri.org/IRACVDDCService/DispatchResponse")>  _
+        Function Dispatch(ByVal JobNumber As String) As DaldeNix.NorvoTix.RACVDDC.RACVDDCResponse
+
+        <System.ServiceModel.OperationContractAttribute(Action:="http://tempuri.org/IRACVDDCService/Enroute", ReplyAction:="http://tempuri.org/IRACVDDCService/EnrouteResponse")>  _
+        Function Enroute(ByVal JobNumber As String) As DaldeNix.NorvoTix.RACVDDC.RACVDDCResponse
+
+        <System.ServiceModel.OperationContractAttribute(Action:="http://tempuri.org/IRACVDDCService/Arrived", ReplyAction:="http://tempuri.org/IRACVDDCService/ArrivedResponse")>  _
+        Function Arrived(ByVal JobNumber As String) As DaldeNix.NorvoTix.RACVDDC.RACVDDCResponse
+
+        <System.ServiceModel.OperationContractAttribute(Action:="http://tempuri.org/IRACVDDCService/Transport", ReplyAction:="http://tempuri.org/IRACVDDCService/TransportResponse")>  _
+        Function Transport(ByVal JobNumber As String) As DaldeNix.NorvoTix.RACVDDC.RACVDDCResponse
+
+        <System.ServiceModel.OperationContractAttribute(Action:="http://tempuri.org/IRACVDDCService/TransportArrived", ReplyAction:="http://tempuri.org/IRACVDDCService/TransportArrivedResponse")>  _
+        Function TransportArrived(ByVal JobNumber As String) As DaldeNix.NorvoTix.RACVDDC.RACVDDCResponse
+
+        <System.ServiceModel.OperationContractAttribute(Action:="http://tempuri.org/IRACVDDCService/FinishJob", ReplyAction:="http://tempuri.org/IRACVDDCService/FinishJobResponse")>  _
+        Function FinishJob(ByVal JobNumber As String, ByVal Code As String, ByVal Ref As String) As DaldeNix.NorvoTix.RACVDDC.RACVDDCResponse
+
+        <System.ServiceModel.OperationContractAttribute(Action:="http://tempuri.org/IRACVDDCService/PreemptJob", ReplyAction:="http://tempuri.org/IRACVDDCService/PreemptJobResponse")>  _
+        Function PreemptJob(ByVal JobNumber As String) As DaldeNix.NorvoTix.RACVDDC.RACVDDCResponse
+
+        <System.ServiceModel.OperationContractAttribute(Action:="http://tempuri.org/IRACVDDCService/GetDestination", ReplyAction:="http://tempuri.org/IRACVDDCService/GetDestinationResponse")>  _
+        Function GetDestination(ByVal JobNumber As String) As DaldeNix.NorvoTix.RACVDDC.RACVDDCResponse
+
+        <System.ServiceModel.OperationContractAttribute(Action:="http://tempuri.org/IRACVDDCService/UpdateETA", ReplyAction:="http://tempuri.org/IRACVDDCService/UpdateETAResponse")>  _
+        Function UpdateETA(ByVal JobNumber As String, ByVal Eta As Integer) As DaldeNix.NorvoTix.RACVDDC.RACVDDCResponse
+
+        <System.ServiceModel.OperationContractAttribute(Action:="http://tempuri.org/IRACVDDCService/AddComment", ReplyAction:="http://tempuri.org/IRACVDDCService/AddCommentResponse")>  _
+        Function AddComment(ByVal JobNumber As String, ByVal Comment As String) As DaldeNix.NorvoTix.RACVDDC.RACVDDCResponse
+
+        <System.ServiceModel.OperationContractAttribute(Action:="http://tempuri.org/IRACVDDCService/RefreshAll", ReplyAction:="http://tempuri.org/IRACVDDCService/RefreshAllResponse")>  _
+        Function RefreshAll() As DaldeNix.NorvoTix.RACVDDC.RACVDDCResponse
+
+        <System.ServiceModel.OperationContractAttribute(Action:="http://tempuri.org/IRACVDDCService/JobCompletionCodes", ReplyAction:="http://tempuri.org/IRACVDDCService/JobCompletionCodesResponse")>  _
+        Function JobCompletionCodes() As System.Collections.Generic.List(Of DaldeNix.NorvoTix.RACVDDC.RACVDDCJCC)
+    End Interface
+    ''' <summary>
     ''' WCF proxy for the remote dispatch service. Every operation forwards directly to the channel,
     ''' so communication errors and faults surface as exceptions and are not turned into LastError
     ''' like the local client does.
