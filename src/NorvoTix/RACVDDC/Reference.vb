@@ -153,6 +153,7 @@ Namespace NorvoTix.RACVDDC
 
         Public Function Dispatch(JobNumber As String) As RACVDDCResponse Implements IRACVDDCService.Dispatch
             Dim res As New RACVDDCResponse
+            res.LastError = String.Empty
             Try
                 ' CheckUnit sits inside the Try, so a connection or query failure in the check is
                 ' also reported through LastError instead of being thrown.
@@ -289,6 +290,7 @@ Namespace NorvoTix.RACVDDC
 
         Public Function UpdateETA(JobNumber As String, Eta As Integer) As RACVDDCResponse Implements IRACVDDCService.UpdateETA
             Dim res As New RACVDDCResponse
+            res.LastError = String.Empty
             Try
                 If CheckUnit(JobNumber) > 0 Then
                     Using conn As New SqlClient.SqlConnection(RACVconnectionString)
@@ -314,6 +316,7 @@ Namespace NorvoTix.RACVDDC
 
         Public Function AddComment(JobNumber As String, Comment As String) As RACVDDCResponse Implements IRACVDDCService.AddComment
             Dim res As New RACVDDCResponse
+            res.LastError = String.Empty
             Try
                 If CheckUnit(JobNumber) > 0 Then
                     Using conn As New SqlClient.SqlConnection(RACVconnectionString)
