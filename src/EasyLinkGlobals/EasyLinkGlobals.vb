@@ -118,6 +118,20 @@ Namespace Global.EasyLinkGlobals
 
     End Class
 
+    Friend Module HostSettings
+
+        ''' <summary>
+        ''' The host program's configuration file, opened by name: once the CRM proxy has loaded
+        ''' System.Web, Mono's ConfigurationManager.AppSettings and ConnectionStrings read the entry
+        ''' assembly's file instead, and a host without one (a test runner) loses its settings.
+        ''' </summary>
+        Friend Function HostConfiguration() As Configuration
+            Dim file As New ExeConfigurationFileMap With {.ExeConfigFilename = AppDomain.CurrentDomain.SetupInformation.ConfigurationFile}
+            Return ConfigurationManager.OpenMappedExeConfiguration(file, ConfigurationUserLevel.None)
+        End Function
+
+    End Module
+
     Public Class DatabaseCore
 
         ''' <summary>
@@ -125,7 +139,7 @@ Namespace Global.EasyLinkGlobals
         ''' </summary>
         Public Shared ReadOnly Property EasyBuild As String
             Get
-                Return ConfigurationManager.ConnectionStrings("EasyBuild").ConnectionString
+                Return HostConfiguration().ConnectionStrings.ConnectionStrings("EasyBuild").ConnectionString
             End Get
         End Property
 
@@ -138,25 +152,25 @@ Namespace Global.EasyLinkGlobals
 
         Public Shared ReadOnly Property SalesForceID As String
             Get
-                Return ConfigurationManager.AppSettings("SalesForceID")
+                Return HostConfiguration().AppSettings.Settings("SalesForceID")?.Value
             End Get
         End Property
 
         Public Shared ReadOnly Property SalesforcePwd As String
             Get
-                Return ConfigurationManager.AppSettings("SalesforcePwd")
+                Return HostConfiguration().AppSettings.Settings("SalesforcePwd")?.Value
             End Get
         End Property
 
         Public Shared ReadOnly Property SalesForceToken As String
             Get
-                Return ConfigurationManager.AppSettings("SalesForceToken")
+                Return HostConfiguration().AppSettings.Settings("SalesForceToken")?.Value
             End Get
         End Property
 
         Public Shared ReadOnly Property SalesForceEndpoint As String
             Get
-                Return ConfigurationManager.AppSettings("SalesForceEndpoint")
+                Return HostConfiguration().AppSettings.Settings("SalesForceEndpoint")?.Value
             End Get
         End Property
 
