@@ -5,6 +5,7 @@ Module Program
     Sub Main()
         SqlServerStub.Start(1433)
         CrmStub.Start(8732)
+        DispatchServiceStub.Start(8731)
         Console.WriteLine("stand-ins running")
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
     End Sub

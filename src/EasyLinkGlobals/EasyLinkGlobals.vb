@@ -118,20 +118,6 @@ Namespace Global.EasyLinkGlobals
 
     End Class
 
-    Friend Module HostSettings
-
-        ''' <summary>
-        ''' The host program's configuration file, opened by name: once the CRM proxy has loaded
-        ''' System.Web, Mono's ConfigurationManager.AppSettings and ConnectionStrings read the entry
-        ''' assembly's file instead, and a host without one (a test runner) loses its settings.
-        ''' </summary>
-        Friend Function HostConfiguration() As Configuration
-            Dim file As New ExeConfigurationFileMap With {.ExeConfigFilename = AppDomain.CurrentDomain.SetupInformation.ConfigurationFile}
-            Return ConfigurationManager.OpenMappedExeConfiguration(file, ConfigurationUserLevel.None)
-        End Function
-
-    End Module
-
     Public Class DatabaseCore
 
         ''' <summary>
@@ -139,7 +125,7 @@ Namespace Global.EasyLinkGlobals
         ''' </summary>
         Public Shared ReadOnly Property EasyBuild As String
             Get
-                Return HostConfiguration().ConnectionStrings.ConnectionStrings("EasyBuild").ConnectionString
+                Return ConfigurationManager.ConnectionStrings("EasyBuild").ConnectionString
             End Get
         End Property
 
@@ -152,25 +138,25 @@ Namespace Global.EasyLinkGlobals
 
         Public Shared ReadOnly Property SalesForceID As String
             Get
-                Return HostConfiguration().AppSettings.Settings("SalesForceID")?.Value
+                Return ConfigurationManager.AppSettings("SalesForceID")
             End Get
         End Property
 
         Public Shared ReadOnly Property SalesforcePwd As String
             Get
-                Return HostConfiguration().AppSettings.Settings("SalesforcePwd")?.Value
+                Return ConfigurationManager.AppSettings("SalesforcePwd")
             End Get
         End Property
 
         Public Shared ReadOnly Property SalesForceToken As String
             Get
-                Return HostConfiguration().AppSettings.Settings("SalesForceToken")?.Value
+                Return ConfigurationManager.AppSettings("SalesForceToken")
             End Get
         End Property
 
         Public Shared ReadOnly Property SalesForceEndpoint As String
             Get
-                Return HostConfiguration().AppSettings.Settings("SalesForceEndpoint")?.Value
+                Return ConfigurationManager.AppSettings("SalesForceEndpoint")
             End Get
         End Property
 
