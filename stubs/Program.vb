@@ -6,6 +6,7 @@ Module Program
         SqlServerStub.Start(1433)
         CrmStub.Start(8732)
         DispatchServiceStub.Start(8731)
+        MemberSearchStub.Start(8733)
         Console.WriteLine("stand-ins running")
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
     End Sub
