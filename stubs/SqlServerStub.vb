@@ -115,7 +115,7 @@ Public Class SqlServerStub
             r.ReadByte()
             parameters.Add(New KeyValuePair(Of String, Object)(name, ReadValue(r)))
         End While
-        Dim sql As String
+        Dim sql As String = Nothing
         If procName Is Nothing Then
             sql = CStr(parameters(0).Value)
             parameters = parameters.Where(Function(p) p.Key.Length > 0).ToList()
