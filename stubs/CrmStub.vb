@@ -13,63 +13,54 @@ Public Class CrmStub
     Private Shared url As String
 
     Public Shared Sub Start(port As Integer)
-        Store.Load(IO.Path.Combine("stubs", "Data", "Crm.xml"))
         url = "http://127.0.0.1:" & port & "/services/Soap/u/30.0"
-        HttpStub.Listen(port, AddressOf Handle)
+        HttpStub.ListenSoap(port, Store, "Crm.xml", AddressOf Handle)
     End Sub
 
-    Private Shared Sub Handle(context As HttpListenerContext, body As String)
-        SyncLock Store
-            If context.Request.HttpMethod = "GET" Then
-                HttpStub.Reply(context, 200, "text/xml", Store.OuterXml)
+    Private Shared Sub Handle(context As HttpListenerContext, request As XmlDocument)
+        Dim call_ = request.GetElementsByTagName("Body", "http://schemas.xmlsoap.org/soap/envelope/")(0).FirstChild
+        Dim crm = Store.DocumentElement
+        Dim result As String = ""
+        If call_.LocalName = "login" Then
+            If call_("username", Partner).InnerText <> crm.GetAttribute("user") OrElse
+               call_("password", Partner).InnerText <> crm.GetAttribute("password") & crm.GetAttribute("token") Then
+                Fault(context, "INVALID_LOGIN", "INVALID_LOGIN: Invalid username, password, security token; or user locked out.")
                 Return
             End If
-            Dim request As New XmlDocument
-            request.LoadXml(body)
-            Dim call_ = request.GetElementsByTagName("Body", "http://schemas.xmlsoap.org/soap/envelope/")(0).FirstChild
-            Dim crm = Store.DocumentElement
-            Dim result As String = ""
-            If call_.LocalName = "login" Then
-                If call_("username", Partner).InnerText <> crm.GetAttribute("user") OrElse
-                   call_("password", Partner).InnerText <> crm.GetAttribute("password") & crm.GetAttribute("token") Then
-                    Fault(context, "INVALID_LOGIN", "INVALID_LOGIN: Invalid username, password, security token; or user locked out.")
-                    Return
-                End If
-                Dim session = Guid.NewGuid().ToString("N")
-                Sessions.Add(session)
-                result = "<result><serverUrl>" & url & "/org</serverUrl><sessionId>" & session & "</sessionId></result>"
-            Else
-                Dim header = request.GetElementsByTagName("sessionId", Partner)
-                If header.Count = 0 OrElse Not Sessions.Contains(header(0).InnerText) Then
-                    Fault(context, "INVALID_SESSION_ID", "INVALID_SESSION_ID: Invalid Session ID found in SessionHeader")
-                    Return
-                End If
-                Select Case call_.LocalName
-                    Case "logout"
-                        Sessions.Remove(header(0).InnerText)
-                    Case "describeGlobal"
-                        result = "<result>"
-                        For Each type As XmlElement In crm.SelectNodes("sobject")
-                            result &= "<sobjects><name>" & type.GetAttribute("name") & "</name></sobjects>"
-                        Next
-                        result &= "</result>"
-                    Case "describeSObjects"
-                        For Each name As XmlNode In call_.ChildNodes
-                            If crm.SelectSingleNode("sobject[@name='" & name.InnerText & "']") Is Nothing Then
-                                Fault(context, "INVALID_TYPE", "INVALID_TYPE: sObject type '" & name.InnerText & "' is not supported.")
-                                Return
-                            End If
-                            result &= "<result><name>" & name.InnerText & "</name></result>"
-                        Next
-                    Case "update", "create"
-                        For Each record As XmlElement In call_.ChildNodes
-                            result &= Save(call_.LocalName, record)
-                        Next
-                End Select
+            Dim session = Guid.NewGuid().ToString("N")
+            Sessions.Add(session)
+            result = "<result><serverUrl>" & url & "/org</serverUrl><sessionId>" & session & "</sessionId></result>"
+        Else
+            Dim header = request.GetElementsByTagName("sessionId", Partner)
+            If header.Count = 0 OrElse Not Sessions.Contains(header(0).InnerText) Then
+                Fault(context, "INVALID_SESSION_ID", "INVALID_SESSION_ID: Invalid Session ID found in SessionHeader")
+                Return
             End If
-            HttpStub.Reply(context, 200, "text/xml", "<soapenv:Envelope xmlns:soapenv=""http://schemas.xmlsoap.org/soap/envelope/""><soapenv:Body><" &
-                           call_.LocalName & "Response xmlns=""" & Partner & """>" & result & "</" & call_.LocalName & "Response></soapenv:Body></soapenv:Envelope>")
-        End SyncLock
+            Select Case call_.LocalName
+                Case "logout"
+                    Sessions.Remove(header(0).InnerText)
+                Case "describeGlobal"
+                    result = "<result>"
+                    For Each type As XmlElement In crm.SelectNodes("sobject")
+                        result &= "<sobjects><name>" & type.GetAttribute("name") & "</name></sobjects>"
+                    Next
+                    result &= "</result>"
+                Case "describeSObjects"
+                    For Each name As XmlNode In call_.ChildNodes
+                        If crm.SelectSingleNode("sobject[@name='" & name.InnerText & "']") Is Nothing Then
+                            Fault(context, "INVALID_TYPE", "INVALID_TYPE: sObject type '" & name.InnerText & "' is not supported.")
+                            Return
+                        End If
+                        result &= "<result><name>" & name.InnerText & "</name></result>"
+                    Next
+                Case "update", "create"
+                    For Each record As XmlElement In call_.ChildNodes
+                        result &= Save(call_.LocalName, record)
+                    Next
+            End Select
+        End If
+        HttpStub.Reply(context, 200, "text/xml", "<soapenv:Envelope xmlns:soapenv=""http://schemas.xmlsoap.org/soap/envelope/""><soapenv:Body><" &
+                       call_.LocalName & "Response xmlns=""" & Partner & """>" & result & "</" & call_.LocalName & "Response></soapenv:Body></soapenv:Envelope>")
     End Sub
 
     ''' <summary>

@@ -11,36 +11,27 @@ Public Class DispatchServiceStub
     Private Shared ReadOnly Store As New XmlDocument
 
     Public Shared Sub Start(port As Integer)
-        Store.Load(IO.Path.Combine("stubs", "Data", "Dispatch.xml"))
-        HttpStub.Listen(port, AddressOf Handle)
+        HttpStub.ListenSoap(port, Store, "Dispatch.xml", AddressOf Handle)
     End Sub
 
-    Private Shared Sub Handle(context As HttpListenerContext, body As String)
-        SyncLock Store
-            If context.Request.HttpMethod = "GET" Then
-                HttpStub.Reply(context, 200, "text/xml", Store.OuterXml)
-                Return
-            End If
-            Dim request As New XmlDocument
-            request.LoadXml(body)
-            Dim operation = request.GetElementsByTagName("Body", "http://www.w3.org/2003/05/soap-envelope")(0).FirstChild
-            Dim messageId = request.GetElementsByTagName("MessageID", "http://www.w3.org/2005/08/addressing")
-            Dim result As String
-            If operation.LocalName = "JobCompletionCodes" Then
-                result = ""
-                For Each code As XmlElement In Store.DocumentElement.SelectNodes("code")
-                    result &= "<b:RACVDDCJCC><b:Code>" & SecurityElement.Escape(code.GetAttribute("Code")) & "</b:Code><b:Desc>" & SecurityElement.Escape(code.GetAttribute("Desc")) & "</b:Desc></b:RACVDDCJCC>"
-                Next
-            Else
-                result = "<b:LastError>" & SecurityElement.Escape(Apply(operation)) & "</b:LastError><b:Result>0</b:Result>"
-            End If
-            HttpStub.Reply(context, 200, "application/soap+xml",
-                "<s:Envelope xmlns:s=""http://www.w3.org/2003/05/soap-envelope"" xmlns:a=""http://www.w3.org/2005/08/addressing""><s:Header>" &
-                "<a:Action s:mustUnderstand=""1"">http://tempuri.org/IRACVDDCService/" & operation.LocalName & "Response</a:Action>" &
-                If(messageId.Count > 0, "<a:RelatesTo>" & messageId(0).InnerText & "</a:RelatesTo>", "") & "</s:Header><s:Body>" &
-                "<" & operation.LocalName & "Response xmlns=""http://tempuri.org/""><" & operation.LocalName & "Result xmlns:b=""http://schemas.datacontract.org/2004/07/NorvoTix.Manager.RACVDDC"" xmlns:i=""http://www.w3.org/2001/XMLSchema-instance"">" &
-                result & "</" & operation.LocalName & "Result></" & operation.LocalName & "Response></s:Body></s:Envelope>")
-        End SyncLock
+    Private Shared Sub Handle(context As HttpListenerContext, request As XmlDocument)
+        Dim operation = request.GetElementsByTagName("Body", "http://www.w3.org/2003/05/soap-envelope")(0).FirstChild
+        Dim messageId = request.GetElementsByTagName("MessageID", "http://www.w3.org/2005/08/addressing")
+        Dim result As String
+        If operation.LocalName = "JobCompletionCodes" Then
+            result = ""
+            For Each code As XmlElement In Store.DocumentElement.SelectNodes("code")
+                result &= "<b:RACVDDCJCC><b:Code>" & SecurityElement.Escape(code.GetAttribute("Code")) & "</b:Code><b:Desc>" & SecurityElement.Escape(code.GetAttribute("Desc")) & "</b:Desc></b:RACVDDCJCC>"
+            Next
+        Else
+            result = "<b:LastError>" & SecurityElement.Escape(Apply(operation)) & "</b:LastError><b:Result>0</b:Result>"
+        End If
+        HttpStub.Reply(context, 200, "application/soap+xml",
+            "<s:Envelope xmlns:s=""http://www.w3.org/2003/05/soap-envelope"" xmlns:a=""http://www.w3.org/2005/08/addressing""><s:Header>" &
+            "<a:Action s:mustUnderstand=""1"">http://tempuri.org/IRACVDDCService/" & operation.LocalName & "Response</a:Action>" &
+            If(messageId.Count > 0, "<a:RelatesTo>" & messageId(0).InnerText & "</a:RelatesTo>", "") & "</s:Header><s:Body>" &
+            "<" & operation.LocalName & "Response xmlns=""http://tempuri.org/""><" & operation.LocalName & "Result xmlns:b=""http://schemas.datacontract.org/2004/07/NorvoTix.Manager.RACVDDC"" xmlns:i=""http://www.w3.org/2001/XMLSchema-instance"">" &
+            result & "</" & operation.LocalName & "Result></" & operation.LocalName & "Response></s:Body></s:Envelope>")
     End Sub
 
     ''' <summary>

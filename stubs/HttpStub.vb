@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Net
 Imports System.Text
+Imports System.Xml
 
 ''' <summary>
 ''' The HTTP listener that the web-service stand-ins share: one handler a port, on 127.0.0.1.
@@ -28,6 +29,26 @@ Public Module HttpStub
             End Sub)
         loopThread.IsBackground = True
         loopThread.Start()
+    End Sub
+
+    ''' <summary>
+    ''' A SOAP stand-in over the records of its data file: a GET shows them, and each POST's
+    ''' envelope goes to handle, one request at a time.
+    ''' </summary>
+    Public Sub ListenSoap(port As Integer, store As XmlDocument, dataFile As String, handle As Action(Of HttpListenerContext, XmlDocument))
+        store.Load(Path.Combine("stubs", "Data", dataFile))
+        Listen(port,
+            Sub(context, body)
+                SyncLock store
+                    If context.Request.HttpMethod = "GET" Then
+                        Reply(context, 200, "text/xml", store.OuterXml)
+                    Else
+                        Dim request As New XmlDocument
+                        request.LoadXml(body)
+                        handle(context, request)
+                    End If
+                End SyncLock
+            End Sub)
     End Sub
 
     Public Sub Reply(context As HttpListenerContext, status As Integer, contentType As String, text As String)
