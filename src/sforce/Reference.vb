@@ -82,7 +82,6 @@ Namespace sforce
 
     <XmlType([Namespace]:="urn:partner.soap.sforce.com")>
     Partial Public Class DescribeSObjectResult
-        Public name As String
     End Class
 
     <XmlType([Namespace]:="urn:sobject.partner.soap.sforce.com")>
