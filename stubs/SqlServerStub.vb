@@ -130,37 +130,21 @@ Public Class SqlServerStub
     Private Shared Function ReadValue(r As BinaryReader) As Object
         Dim type = r.ReadByte()
         Select Case type
-            Case &H26, &H68, &H6D, &H6F ' INTN, BITN, FLTN, DATETIMN
+            Case &H26, &H68, &H6F ' INTN, BITN, DATETIMN
                 r.ReadByte()
                 Dim size = r.ReadByte()
                 If size = 0 Then Return DBNull.Value
                 Dim bytes = r.ReadBytes(size)
                 Select Case type
                     Case &H68 : Return bytes(0) <> 0
-                    Case &H6D : Return If(size = 8, BitConverter.ToDouble(bytes, 0), BitConverter.ToSingle(bytes, 0))
                     Case &H6F : Return New Date(1900, 1, 1).AddDays(BitConverter.ToInt32(bytes, 0)).AddMilliseconds(BitConverter.ToUInt32(bytes, 4) * 10 / 3)
                     Case Else : Return If(size = 8, BitConverter.ToInt64(bytes, 0), BitConverter.ToInt32(bytes, 0))
                 End Select
-            Case &HE7, &HA7, &HA5 ' NVARCHAR, VARCHAR, VARBINARY
-                Dim maxLength = r.ReadUInt16()
-                If type <> &HA5 Then r.ReadBytes(5)
-                Dim bytes As Byte()
-                If maxLength = &HFFFF Then
-                    If r.ReadUInt64() = UInt64.MaxValue Then Return DBNull.Value
-                    Dim chunks As New MemoryStream
-                    Dim chunk = r.ReadInt32()
-                    While chunk > 0
-                        chunks.Write(r.ReadBytes(chunk), 0, chunk)
-                        chunk = r.ReadInt32()
-                    End While
-                    bytes = chunks.ToArray()
-                Else
-                    Dim size = r.ReadUInt16()
-                    If size = &HFFFF Then Return DBNull.Value
-                    bytes = r.ReadBytes(size)
-                End If
-                If type = &HA5 Then Return bytes
-                Return If(type = &HE7, Encoding.Unicode, Latin1).GetString(bytes)
+            Case &HE7, &HA7 ' NVARCHAR, VARCHAR
+                r.ReadBytes(7)
+                Dim size = r.ReadUInt16()
+                If size = &HFFFF Then Return DBNull.Value
+                Return If(type = &HE7, Encoding.Unicode, Latin1).GetString(r.ReadBytes(size))
             Case Else
                 Throw New NotSupportedException("TDS type " & type)
         End Select
@@ -221,7 +205,6 @@ Public Class SqlServerStub
                 Case TypeCode.Boolean : w.Write({CByte(&H68), CByte(1)})
                 Case TypeCode.Byte, TypeCode.Int16, TypeCode.Int32 : w.Write({CByte(&H26), CByte(4)})
                 Case TypeCode.Int64 : w.Write({CByte(&H26), CByte(8)})
-                Case TypeCode.Single, TypeCode.Double, TypeCode.Decimal : w.Write({CByte(&H6D), CByte(8)})
                 Case TypeCode.DateTime : w.Write({CByte(&H6F), CByte(8)})
                 Case Else
                     kinds(i) = GetType(String)
@@ -246,9 +229,6 @@ Public Class SqlServerStub
                     Case TypeCode.Int64
                         w.Write(CByte(If(isNull, 0, 8)))
                         If Not isNull Then w.Write(CLng(value))
-                    Case TypeCode.Single, TypeCode.Double, TypeCode.Decimal
-                        w.Write(CByte(If(isNull, 0, 8)))
-                        If Not isNull Then w.Write(CDbl(value))
                     Case TypeCode.DateTime
                         w.Write(CByte(If(isNull, 0, 8)))
                         If Not isNull Then
