@@ -121,7 +121,14 @@ Public Class DigitalReceipt
         'Use this function when a receipt is processed in a browser, the query string will be magical parameters
 
         mDO = New DigitalOrder(CStr(mResponseFieldList("vpc_MerchTxnRef")))
-        mDO.Load()
+        If mDO.Load() Then Return Enums.DigitalReceiptCompletionState.OrderAlreadyExecuted
+
+        'FAIL because the hash doesn't check out - Potential malicious request.
+        mIsSecure = ValidateHash()
+        If Not mIsSecure Then
+            UpdateTransRecordWithDR()
+            Return Enums.DigitalReceiptCompletionState.ReceiptFromBogusSource
+        End If
 
         'Validate order matches response on identifying fields - JobID in eGate and unique ref for financial institution.
         mIsValid = ValidateDOFromQuery()
@@ -209,7 +216,7 @@ Public Class DigitalReceipt
         Dim RespHash As String = mResponseFieldList("vpc_SecureHash")
 
         'Make sure we actually got a security hash to check against:
-        If RespHash.Length > 0 Then
+        If Not String.IsNullOrEmpty(RespHash) Then
 
             'Generate a hashed string with the return data appended to the 
             Dim RespToCheck As String = mSalt

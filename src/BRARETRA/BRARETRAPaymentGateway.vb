@@ -38,14 +38,14 @@ Namespace BRARETRA
         End Function
 
         ''' <summary>
-        ''' Values are appended as given. The final Left removes the trailing "&amp;", for example
-        ''' "pay.aspx?claimid=7&amp;price=10". With no params it removes the "?" and leaves just the
-        ''' URL.
+        ''' Values are URL-encoded, so their own "&amp;", "?", "=" and quotes stay inside them. The
+        ''' final Left removes the trailing "&amp;", for example "pay.aspx?claimid=7&amp;price=10".
+        ''' With no params it removes the "?" and leaves just the URL.
         ''' </summary>
         Public Shared Function GetPaymentGatewaySource(url As String, params As Dictionary(Of String, String)) As String
             Dim src As String = url & "?"
             For Each param As KeyValuePair(Of String, String) In params
-                src &= param.Key & "=" & param.Value & "&"
+                src &= param.Key & "=" & Uri.EscapeDataString(param.Value) & "&"
             Next
             src = Left(src, src.Length - 1)
 

@@ -7,7 +7,7 @@ Imports System.Data.SqlClient
 ''' </summary>
 Module Database
 
-    Public Const DispatchDb As String = DaldeNix.NorvoTix.RACVDDC.LocalRACVDDCServiceClient.RACVconnectionString
+    Public ReadOnly DispatchDb As String = DaldeNix.NorvoTix.RACVDDC.LocalRACVDDCServiceClient.RACVconnectionString
 
     Public Function Exec(connectionString As String, sql As String, ParamArray values() As Object) As Object
         Using conn As New SqlConnection(connectionString)

@@ -70,6 +70,9 @@ Public Class DigitalReceiptTests
         forged("vpc_Amount") = "1"
         Assert.Equal(State.ReceiptFromBogusSource, New DigitalReceipt(forged, Salt).ProcessReceipt())
         Assert.Equal(State.ReceiptFromBogusSource, New DigitalReceipt(Receipt(NewOrder()), "other salt").ProcessReceipt())
+        Dim unsigned = Receipt(NewOrder())
+        unsigned.Remove("vpc_SecureHash")
+        Assert.Equal(State.ReceiptFromBogusSource, New DigitalReceipt(unsigned, Salt).ProcessReceipt())
         Dim ref = NewOrder()
         Assert.Equal(State.ValidationFailAmount, New DigitalReceipt(Receipt(ref, "vpc_Amount", "1"), Salt).ProcessReceipt())
         Assert.False(CBool(Logged(ref, "Validated")))
@@ -78,19 +81,21 @@ Public Class DigitalReceiptTests
     End Sub
 
     <Fact>
-    Public Sub ReceiptWithoutHashOrOrderIsAnError()
-        Dim unsigned = Receipt(NewOrder())
-        unsigned.Remove("vpc_SecureHash")
-        Assert.Equal(State.OtherException, New DigitalReceipt(unsigned, Salt).ProcessReceipt())
+    Public Sub ReceiptForAnUnknownOrderIsAnError()
         Assert.Equal(State.OtherException, New DigitalReceipt(Receipt("no such order"), Salt).ProcessReceipt())
     End Sub
 
     <Fact>
-    Public Sub QueryReceiptChecksTheQueryFieldsAlone()
+    Public Sub QueryReceiptChecksItsHashAndTheQueryFieldsAlone()
         Dim ref = NewOrder()
         Assert.Equal(State.DigitalReceiptSuccess, New DigitalReceipt(Receipt(ref, "vpc_Command", "query", "JobID", "7"), Salt).ProcessReceiptFromQuery())
         Assert.True(CBool(Logged(ref, "DigitallyComplete")))
         Assert.Equal(State.ValidationFailMerchant, New DigitalReceipt(Receipt(NewOrder(), "vpc_Merchant", "X"), Salt).ProcessReceiptFromQuery())
+        ref = NewOrder()
+        Dim unsigned = Receipt(ref, "vpc_Command", "query")
+        unsigned.Remove("vpc_SecureHash")
+        Assert.Equal(State.ReceiptFromBogusSource, New DigitalReceipt(unsigned, Salt).ProcessReceiptFromQuery())
+        Assert.False(CBool(Logged(ref, "DigitallyComplete")))
     End Sub
 
 End Class

@@ -78,6 +78,8 @@ Public Class PaymentGatewayTests
         Dim params As New Dictionary(Of String, String) From {{"claimid", "7"}, {"price", "10"}}
         Assert.Contains("src='pay.aspx?claimid=7&price=10'", BRARETRAPaymentGateway.GetPaymentGatewaySource("pay.aspx", params))
         Assert.Contains("src='pay.aspx'", BRARETRAPaymentGateway.GetPaymentGatewaySource("pay.aspx", New Dictionary(Of String, String)))
+        params = New Dictionary(Of String, String) From {{"returnurl", "http://x/done.aspx?job=7&ok='1'"}, {"price", "10"}}
+        Assert.Contains("src='pay.aspx?returnurl=http%3A%2F%2Fx%2Fdone.aspx%3Fjob%3D7%26ok%3D%271%27&price=10'", BRARETRAPaymentGateway.GetPaymentGatewaySource("pay.aspx", params))
     End Sub
 
 End Class

@@ -148,8 +148,14 @@ Namespace NorvoTix.RACVDDC
     Public Class LocalRACVDDCServiceClient
         Implements IRACVDDCService
 
-        Public Const RACVconnectionString As String = _
-            "Data Source=dbserver.example;Initial Catalog=LRM_JALREBEX_YC;User ID=app_user;Password=YOUR_PASSWORD"
+        ''' <summary>
+        ''' The host program's connectionStrings entry "LRM_JALREBEX_YC".
+        ''' </summary>
+        Public Shared ReadOnly Property RACVconnectionString As String
+            Get
+                Return System.Configuration.ConfigurationManager.ConnectionStrings("LRM_JALREBEX_YC").ConnectionString
+            End Get
+        End Property
 
         Public Function Dispatch(JobNumber As String) As RACVDDCResponse Implements IRACVDDCService.Dispatch
             Dim res As New RACVDDCResponse
