@@ -63,7 +63,7 @@ Public Class Salesforce
             cr = mBinding.login(mUsername, mPassword & mToken)
         Catch ex As SoapException
             mLastErrorMessage = ex.ToString()
-            mLastErrorMessage &= GetConfigureation()
+            mLastErrorMessage &= GetConfiguration()
             Return False
         End Try
 
@@ -103,7 +103,7 @@ Public Class Salesforce
 
         Catch ex As SoapException
             mLastErrorMessage = ex.ToString()
-            mLastErrorMessage &= GetConfigureation()
+            mLastErrorMessage &= GetConfiguration()
             Return False
         End Try
 
@@ -147,14 +147,14 @@ Public Class Salesforce
                     For Each err As [Error] In sr.errors.ToList
                         mLastErrorMessage &= err.statusCode.ToString() & " " & err.message & vbCrLf
                     Next
-                    mLastErrorMessage &= GetConfigureation()
+                    mLastErrorMessage &= GetConfiguration()
                     Return False
                 End If
             Next
 
         Catch ex As SoapException
             mLastErrorMessage = ex.ToString()
-            mLastErrorMessage &= GetConfigureation()
+            mLastErrorMessage &= GetConfiguration()
             Return False
         End Try
 
@@ -211,14 +211,14 @@ Public Class Salesforce
                     For Each err As [Error] In sr.errors.ToList
                         mLastErrorMessage &= err.statusCode.ToString() & " " & err.message & vbCrLf
                     Next
-                    mLastErrorMessage &= GetConfigureation()
+                    mLastErrorMessage &= GetConfiguration()
                     Return False
                 End If
             Next
 
         Catch ex As SoapException
             mLastErrorMessage = ex.ToString()
-            mLastErrorMessage &= GetConfigureation()
+            mLastErrorMessage &= GetConfiguration()
             Return False
         End Try
 
@@ -231,7 +231,7 @@ Public Class Salesforce
 
         Catch ex As SoapException
             mLastErrorMessage = ex.ToString()
-            mLastErrorMessage &= GetConfigureation()
+            mLastErrorMessage &= GetConfiguration()
             Return False
         End Try
 
@@ -242,7 +242,7 @@ Public Class Salesforce
     ''' Appended to every error. Password and token are always masked. The logged-in server
     ''' stays empty until a login succeeds.
     ''' </summary>
-    Private Function GetConfigureation() As String
+    Private Function GetConfiguration() As String
         Dim conString As New StringBuilder(vbCrLf)
         conString.Append("(Environment: [URL: ")
         conString.Append(mEndPoint)
