@@ -92,13 +92,13 @@ Public Class Salesforce
             ' set of objects in the dgr array variable.
             Dim numberSObjects As Integer = dgr.sobjects.Count
 
-            Dim iTest As List(Of String) = New List(Of String)
-            iTest.Add("Work_Order__c")
-            iTest.Add("Attachment")
-            iTest.Add("User")
-            iTest.Add("Contact")
+            Dim objectNames As List(Of String) = New List(Of String)
+            objectNames.Add("Work_Order__c")
+            objectNames.Add("Attachment")
+            objectNames.Add("User")
+            objectNames.Add("Contact")
 
-            Dim dos() As DescribeSObjectResult = mBinding.describeSObjects(iTest.ToArray())
+            Dim dos() As DescribeSObjectResult = mBinding.describeSObjects(objectNames.ToArray())
             Dim i As Integer = dos.Count()
 
         Catch ex As SoapException
@@ -135,9 +135,9 @@ Public Class Salesforce
             nodes.Add(company)
             job.Any = nodes.ToArray
 
-            Dim accounts = New List(Of sObject)
-            accounts.Add(job)
-            sra = mBinding.update(accounts.ToArray())
+            Dim records = New List(Of sObject)
+            records.Add(job)
+            sra = mBinding.update(records.ToArray())
 
             For Each sr As SaveResult In sra.ToList
                 ' Stops at the first failed result. The message is rebuilt from that record's
@@ -167,13 +167,13 @@ Public Class Salesforce
 
             ' Add to List 
             Dim xmlDoc As XmlDocument = New XmlDocument
-            Dim accounts = New List(Of sObject)
+            Dim records = New List(Of sObject)
 
             For Each cert As EasyLinkKVP(Of String, String) In certificates
 
                 Dim nodes As List(Of XmlElement) = New List(Of XmlElement)
 
-                Dim attachment As SForce.sObject = New SForce.sObject
+                Dim attachment As sObject = New sObject
                 attachment.type = "Attachment"
 
                 ' Each attachment is linked to the work order, named by the certificate key
@@ -197,12 +197,12 @@ Public Class Salesforce
                 nodes.Add(body)
 
                 attachment.Any = nodes.ToArray
-                accounts.Add(attachment)
+                records.Add(attachment)
 
             Next
 
             ' Save to Salesforce 
-            Dim sra() As SaveResult = mBinding.create(accounts.ToArray())
+            Dim sra() As SaveResult = mBinding.create(records.ToArray())
 
             ' Process the returning results
             For Each sr As SaveResult In sra.ToList
