@@ -39,7 +39,7 @@ Public Class DigitalReceipt
             'Retrieve original unaltered DO from transaction log (for processing) using Transaction No.
             'this variable will be checked later to determine if this is new digital order or a second callback on an existing one.
             'the second callback will result in Load() returning True and putting us in the BOOLEAN IF logic below.
-            mDO = New DigitalOrder(CStr(mResponseFieldList("vpc_MerchTxnRef")))
+            mDO = New DigitalOrder(mResponseFieldList("vpc_MerchTxnRef"))
             If mDO.Load Then
 
                 'Digital Order is already marked Digitally_Complete.
@@ -120,7 +120,7 @@ Public Class DigitalReceipt
     Protected Friend Function ProcessReceiptFromQuery() As Enums.DigitalReceiptCompletionState
         'Use this function when a receipt is processed in a browser, the query string will be magical parameters
 
-        mDO = New DigitalOrder(CStr(mResponseFieldList("vpc_MerchTxnRef")))
+        mDO = New DigitalOrder(mResponseFieldList("vpc_MerchTxnRef"))
         If mDO.Load() Then Return Enums.DigitalReceiptCompletionState.OrderAlreadyExecuted
 
         'FAIL because the hash doesn't check out - Potential malicious request.
@@ -173,7 +173,7 @@ Public Class DigitalReceipt
     End Function
 
     Private Sub UpdateTransRecordWithDR()
-        'Called from ProcessReceipt (also ProcessFromQuery)
+        'Called from ProcessReceipt (also ProcessReceiptFromQuery)
 
         Using DatabaseConnection As New SqlClient.SqlConnection(DatabaseCore.EasyBuild)
 
