@@ -41,14 +41,14 @@ Namespace SYNOTIA
             oRequest.Method = "POST"
 
             Dim encoding As New UTF8Encoding
-            Dim byte1() As Byte = encoding.GetBytes(requestJSON)
+            Dim requestBytes() As Byte = encoding.GetBytes(requestJSON)
 
             ' ContentLength must be set before the request stream is opened. It is the UTF-8 byte
             ' count, so "é" counts as 2.
-            oRequest.ContentLength = byte1.Length
+            oRequest.ContentLength = requestBytes.Length
 
             Using Stream As IO.Stream = oRequest.GetRequestStream
-                Stream.Write(byte1, 0, byte1.Length)
+                Stream.Write(requestBytes, 0, requestBytes.Length)
             End Using
 
             ' Calls the EB Web Service and returns the JSON result
